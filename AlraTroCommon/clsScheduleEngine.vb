@@ -7,6 +7,9 @@ Namespace AlraTro
 
         Private Const DateFormat As String = "yyyy-MM-ddTHH:mm:ss"
 
+        'RunDate is written the same way whatever the machine's culture
+        Private Shared ReadOnly DateCulture As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
+
         Public HistoryFile As String
 
         Private xTimer As Threading.Timer
@@ -26,12 +29,12 @@ Namespace AlraTro
             Dim TimeNow As Date = Now
             For Each xTask As XElement In xDoc.Root.<Task>
                 Dim RunDate As Date = TimeNow
-                If xTask.<RunDate>.Value <> "" Then RunDate = Date.ParseExact(xTask.<RunDate>.Value, DateFormat, Nothing)
+                If xTask.<RunDate>.Value <> "" Then RunDate = Date.ParseExact(xTask.<RunDate>.Value, DateFormat, DateCulture)
                 Dim Interval As Integer = TaskInterval(xTask)
                 If RunDate < TimeNow AndAlso Interval > 0 Then
                     RunDate = RunDate.AddMinutes(Math.Ceiling((TimeNow - RunDate).TotalMinutes / Interval) * Interval)
                 End If
-                xTask.SetElementValue("RunDate", RunDate.ToString(DateFormat))
+                xTask.SetElementValue("RunDate", RunDate.ToString(DateFormat, DateCulture))
             Next
             SaveDoc()
         End Sub
@@ -62,10 +65,10 @@ Namespace AlraTro
                 Try
                     For Each xTask As XElement In xDoc.Root.<Task>
                         Dim Interval As Integer = TaskInterval(xTask)
-                        Dim RunDate As Date = Date.ParseExact(xTask.<RunDate>.Value, DateFormat, Nothing)
+                        Dim RunDate As Date = Date.ParseExact(xTask.<RunDate>.Value, DateFormat, DateCulture)
                         If Interval > 0 AndAlso RunDate <= Now Then
                             RunTask(xTask)
-                            xTask.SetElementValue("RunDate", RunDate.AddMinutes(Interval).ToString(DateFormat))
+                            xTask.SetElementValue("RunDate", RunDate.AddMinutes(Interval).ToString(DateFormat, DateCulture))
                             SaveDoc()
                         End If
                     Next
@@ -86,7 +89,7 @@ Namespace AlraTro
                 Result = ex.Message
             End Try
             Dim xHistory As XDocument = XDocument.Load(HistoryFile)
-            xHistory.Root.Add(<Run><Name><%= xTask.<Name>.Value %></Name><RunDate><%= StartDate.ToString(DateFormat) %></RunDate><Result><%= Result %></Result></Run>)
+            xHistory.Root.Add(<Run><Name><%= xTask.<Name>.Value %></Name><RunDate><%= StartDate.ToString(DateFormat, DateCulture) %></RunDate><Result><%= Result %></Result></Run>)
             xHistory.Save(HistoryFile)
         End Sub
 
