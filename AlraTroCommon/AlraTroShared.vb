@@ -30,7 +30,7 @@ Namespace AlraTro
         End Sub
 
         Public Shared Sub CheckPublicFolder()
-            If Not IO.Directory.Exists(SharedFolder) Then IO.Directory.CreateDirectory(SharedFolder)
+            IO.Directory.CreateDirectory(SharedFolder)
         End Sub
 
         Public Shared Sub CheckHistory(ByVal ClearHistory As Boolean)
