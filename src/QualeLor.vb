@@ -58,8 +58,8 @@ Public Class QualeLor
 
             ' Tracing must be set from debug.xml before any TraceSave call below. SharedFolder is
             ' joined to file names with no separator, so it must end with one.
-            If IO.File.Exists(AlraTroCommon.AlraTro.AlraTroShared.SharedFolder & "debug.xml") Then
-                ProcessDebug(AlraTroCommon.AlraTro.AlraTroShared.SharedFolder & "debug.xml")
+            If IO.File.Exists(AlraTroShared.SharedFolder & "debug.xml") Then
+                ProcessDebug(AlraTroShared.SharedFolder & "debug.xml")
             End If
 
             If AlraTroShared.TraceCommon = "Service" Then AlraTroShared.TraceSave("Service Trace Set On")
